@@ -25,6 +25,7 @@ Partial Class MainForm
         Me.MainMenu = New System.Windows.Forms.MenuStrip()
         Me.FileMenu = New System.Windows.Forms.ToolStripMenuItem()
         Me.OpenMenuItem = New System.Windows.Forms.ToolStripMenuItem()
+        Me.UpdateMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.EditMenu = New System.Windows.Forms.ToolStripMenuItem()
         Me.LoadLayoutMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SaveMenuItem = New System.Windows.Forms.ToolStripMenuItem()
@@ -51,7 +52,7 @@ Partial Class MainForm
         '
         'FileMenu
         '
-        Me.FileMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenMenuItem})
+        Me.FileMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenMenuItem, Me.UpdateMenuItem})
         Me.FileMenu.Name = "ToolStripMenuItem1"
         Me.FileMenu.Size = New System.Drawing.Size(37, 20)
         Me.FileMenu.Text = "File"
@@ -61,6 +62,12 @@ Partial Class MainForm
         Me.OpenMenuItem.Name = "ОткрытьToolStripMenuItem"
         Me.OpenMenuItem.Size = New System.Drawing.Size(103, 22)
         Me.OpenMenuItem.Text = "Open"
+        '
+        'UpdateMenuItem
+        '
+        Me.UpdateMenuItem.Name = "UpdateMenuItem"
+        Me.UpdateMenuItem.Size = New System.Drawing.Size(103, 22)
+        Me.UpdateMenuItem.Text = "Update unit"
         '
         'EditMenu
         '
@@ -153,6 +160,7 @@ Partial Class MainForm
     Friend WithEvents MainMenu As System.Windows.Forms.MenuStrip
     Friend WithEvents FileMenu As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents OpenMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents UpdateMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents EditMenu As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents AddGroupMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents SaveMenuItem As System.Windows.Forms.ToolStripMenuItem

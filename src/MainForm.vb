@@ -71,6 +71,12 @@ Partial Public Class MainForm
         SampleCount = 0
         IsRunning = False
         StatusLabel.Text = String.Empty
+        SerialPortController.AutoDetectPort(False)
+        If Not SerialPortController.IsConnected Then SerialPortController.PromptForPort()
+    End Sub
+
+    Private Sub UpdateMenuItem_Click(sender As Object, e As EventArgs) Handles UpdateMenuItem.Click
+        MainForm2.Show()
     End Sub
     ''' <summary>
     ''' Fills fIGEO only from a line with exactly 14 comma fields whose first field is one of the
@@ -646,6 +652,64 @@ Partial Public Class MainForm
             Me.Controls.Add(_groupComboBox)
             Me.Controls.Add(_okButton)
             Me.Controls.Add(_cancelButton)
+        End Sub
+
+        Public Property IsDone As Boolean
+            Get
+                Return doneFlag
+            End Get
+            Set(value As Boolean)
+                doneFlag = value
+            End Set
+        End Property
+
+        Public Property IsCancelled As Boolean
+            Get
+                Return cancelledFlag
+            End Get
+            Set(value As Boolean)
+                cancelledFlag = value
+            End Set
+        End Property
+
+        Public ReadOnly Property SelectedChannel As String
+            Get
+                Return selectedChannelText
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectedGroup As String
+            Get
+                Return selectedGroupText
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Refills the signal list with the display names of the chosen channel and selects the
+        ''' first.
+        ''' </summary>
+        Private Sub ChannelComboBox_SelectedIndexChanged(sender As Object, e As EventArgs)
+            _groupComboBox.Items.Clear()
+            For lName = 1 To rxEvents.Count
+                If rxEvents(lName - 1).ChannelName = _channelComboBox.Text Then
+                    _groupComboBox.Items.Add(rxEvents(lName - 1).DisplayName)
+                End If
+            Next
+            _groupComboBox.SelectedIndex = 0
+        End Sub
+
+        ' The form is shown again for every pick, so it is hidden, never closed.
+        Private Sub OkButton_Click(sender As Object, e As EventArgs)
+            selectedChannelText = _channelComboBox.Text
+            selectedGroupText = _groupComboBox.Text
+            Me.Hide()
+            IsDone = True
+        End Sub
+
+        Private Sub CancelButton_Click(sender As Object, e As EventArgs)
+            IsCancelled = True
+            Me.Hide()
+            IsDone = True
         End Sub
     End Class
 

@@ -26,6 +26,79 @@ Partial Public NotInheritable Class MainForm2
     ''' </summary>
     Private EntryCodes As String()
 
+    Public Sub New()
+        InitializeComponent()
+        EntryCodes = New String(5) {}
+    End Sub
+
+    Private Sub PrimaryMenuItem_Click(sender As Object, e As EventArgs) Handles PrimaryMenuItem.Click
+        RunTransfer(False)
+    End Sub
+
+    Private Sub CloseMenuItem_Click(sender As Object, e As EventArgs) Handles CloseMenuItem.Click
+        Me.Close()
+    End Sub
+
+    Private Sub AppendLog(text As String)
+        LogBox.AppendText(text & vbCrLf)
+    End Sub
+
+    ''' <summary> Waits while the form goes on handling its messages. </summary>
+    Private Sub WaitMilliseconds(milliseconds As Integer)
+        Dim deadline As DateTime = DateTime.Now.AddMilliseconds(milliseconds)
+        Do While DateTime.Now < deadline
+            Application.DoEvents()
+            System.Threading.Thread.Sleep(10)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the unit's answer is in the receive buffer and takes it in, or returns False
+    ''' when the time is up. The layout of the answers is not known here, so only the two flags
+    ''' record it.
+    ''' </summary>
+    Private Function WaitForResponse(milliseconds As Integer) As Boolean
+        Dim deadline As DateTime = DateTime.Now.AddMilliseconds(milliseconds)
+        Do Until SerialPortController.HasBufferedData()
+            If DateTime.Now > deadline Then Return False
+            WaitMilliseconds(10)
+            SerialPortController.ReceivePending()
+        Loop
+        SerialPortController.ReadIndex = SerialPortController.WriteIndex
+        AckPending = True
+        _responseReceived = True
+        Return True
+    End Function
+
+    ''' <summary> Lets the user pick one of the choices and returns its 1-based number. </summary>
+    Private Function SelectOption(choices As String(), title As String) As Integer
+        Dim prompt As String = String.Empty
+        For choiceIndex As Integer = 1 To choices.Count
+            prompt &= choiceIndex & " - " & choices(choiceIndex - 1) & vbCrLf
+        Next
+        Return Val(InputBox(prompt, title, "1"))
+    End Function
+
+    ''' <summary> Stage 11 owns targets 11 and 13: the firmware goes to 11, the package to 13. </summary>
+    Private Sub SendFullImage(firmware As Byte(), package As Byte())
+        SendPayload(11, firmware, False)
+        SendPayload(13, package, False)
+    End Sub
+
+    ''' <summary> The loader images are resources that the program does not hold yet: without one the send fails. </summary>
+    Private Sub SendLoader()
+        SendPayload(12, ResourceText.GetResourceManager().GetObject("LoaderImage"), True)
+    End Sub
+
+    Private Sub SendBootloader()
+        SendPayload(14, ResourceText.GetResourceManager().GetObject("BootloaderImage"), True)
+    End Sub
+
+    ''' <summary> Four bytes from offset, most significant first. </summary>
+    Private Function ReadUInt32(data As Byte(), offset As UInteger) As UInteger
+        Return (CUInt(data(offset)) << 24) Or (CUInt(data(offset + 1)) << 16) Or (CUInt(data(offset + 2)) << 8) Or data(offset + 3)
+    End Function
+
     ''' <summary>
     ''' Prepares the unit, then branches on the chosen stage. Stages 12 and 14 hand off to a loader
     ''' and return early. Stage 11 collects six identifiers, packs them and sends the full image

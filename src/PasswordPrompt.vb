@@ -58,6 +58,25 @@ Partial Public Module PasswordPrompt
             Me.Controls.Add(TBPass)
         End Sub
 
+        Sub SetPassword(text As String)
+            PasswordText = text
+        End Sub
+
+        ''' <summary>
+        ''' Keeps the typed text when the box is left; Enter also accepts it and hides the form.
+        ''' </summary>
+        Private Sub SetPassword(sender As Object, e As EventArgs)
+            SetPassword(CType(sender, TextBox).Text)
+            If TypeOf e Is KeyEventArgs AndAlso CType(e, KeyEventArgs).KeyCode = Keys.Enter Then
+                PromptAccepted = True
+                Me.Hide()
+            End If
+        End Sub
+
+        Function PasswordAccepted() As String
+            Return PasswordText
+        End Function
+
     End Class
 
 End Module

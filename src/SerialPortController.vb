@@ -11,6 +11,8 @@ Module SerialPortController
     Public PortName As String
     Public PendingText As String
     Private WithEvents ComPort As New System.IO.Ports.SerialPort
+    ' Mono's SerialPort never raises DataReceived, so there the wait loops call ReceivePending.
+    Private ReadOnly IsMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
 
     Sub SetPendingText(text As String)
         PendingText = text
@@ -61,6 +63,9 @@ Module SerialPortController
             Next
         Loop While ComPort.BytesToRead > 0
 
+    End Sub
+    Sub ReceivePending()
+        If IsMono AndAlso ComPort.IsOpen AndAlso ComPort.BytesToRead > 0 Then ComPort_DataReceived(ComPort, Nothing)
     End Sub
     Function IsPortOpen() As Boolean
 
@@ -312,6 +317,7 @@ Module SerialPortController
         ' the DataReceived handler.
         Do Until ReadIndex <> WriteIndex
             Application.DoEvents()
+            ReceivePending()
             If deadline < DateTime.Now.Ticks Then
                 Exit Function
             End If
