@@ -38,7 +38,7 @@ Public Class DeviceAdapter
             InRound = False
         End Sub
 
-        Friend Sub ReadRound()
+        Private Sub ReadRound()
             Dim block As MainForm.SampleBlock = MainForm.SampleBlocks(MainForm.SampleCount)
             For k As Integer = 0 To MainForm.DisplayChannels.Count - 1
                 Dim channel As MainForm.ChannelDefinition = MainForm.DisplayChannels(k)
