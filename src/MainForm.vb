@@ -357,6 +357,9 @@ Partial Public Class MainForm
             MsgBox("There are no signals", MsgBoxStyle.OkOnly, "Warning")
             Exit Sub
         End If
+        ' Under Mono the label keeps the mouse captured until this handler returns: release it, or
+        ' the picker that findTxByRxName waits for gets no clicks.
+        txLabel.Capture = False
         If findTxByRxName(txNumber) Then
             txGroup.Text = DisplayChannels(txNumber - 1).DisplayName
             Dim txLabel1 As Label = CType(txGroup.Controls("L2"), Label)

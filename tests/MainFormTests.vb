@@ -63,12 +63,16 @@ Public Class PanelTests
     <Fact>
     Public Sub DoubleClickOnAValueGivesThePanelAnotherSignal()
         Using form = ShowWithLayout()
+            Dim panel = form.Controls("group1"), captured As Boolean = True
             WhenShown("Select signal", Sub(picker)
+                                           captured = panel.Controls("L2").Capture
                                            CType(picker, MainForm.SelectionForm)._channelComboBox.SelectedIndex = 1
                                            CType(picker, MainForm.SelectionForm)._okButton.PerformClick()
                                        End Sub)
-            Dim panel = form.Controls("group1")
+            ' Under Mono a double-click reaches the label while it holds the mouse captured.
+            panel.Controls("L2").Capture = True
             Raise(panel.Controls("L2"), "OnDoubleClick", EventArgs.Empty)
+            Assert.False(captured)
             Assert.Equal({"Fan", "on", "104"}, {panel.Text, panel.Controls("LType").Text, panel.Controls("L2").Tag})
             Assert.Equal(&H104, MainForm.DisplayChannels(0).Address)
         End Using
