@@ -162,11 +162,11 @@ Partial Public Class MainForm
         Dim groupNumberTotal As Integer
         Dim containsSymbols As Char() = New Char(0) {}
         containsSymbols(0) = ","
-        ' ToArray takes a snapshot, so removing controls does not change the collection being
-        ' enumerated.
+        ' ToArray takes a snapshot, so disposing panels, which removes them, does not change the
+        ' collection being enumerated.
         For Each groupNumberKiller As Control In Me.Controls.Cast(Of Control)().ToArray()
             If TypeOf groupNumberKiller Is GroupBox Then
-                Me.Controls.Remove(groupNumberKiller)
+                groupNumberKiller.Dispose()
             End If
         Next
         Dim fInput As New StreamReader(OpenFileDialog.FileName)
@@ -381,6 +381,11 @@ Partial Public Class MainForm
                 MsgBox("There are no signals", MsgBoxStyle.OkOnly, "Warning")
                 Exit Sub
             End If
+            ' The drag arrays and sample blocks hold 12 panels.
+            If DisplayChannels.Count = 12 Then
+                MsgBox("There are 12 panels already", MsgBoxStyle.OkOnly, "Warning")
+                Exit Sub
+            End If
             ' A new panel takes number Count + 1 and is staggered 10 pixels per existing panel.
             ' With two panels, the new one goes to (50, 50).
             groupNumberTotal = DisplayChannels.Count
@@ -540,7 +545,8 @@ Partial Public Class MainForm
     End Function
     ''' <summary>
     ''' Each panel's value label is found by Tag - 1. Labels are then refreshed every 250 ms from
-    ''' the newest sample block, SampleCount - 1, while IsRunning holds.
+    ''' the newest sample block, SampleCount - 1, while IsRunning holds, on the UI thread that owns
+    ''' them.
     ''' </summary>
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles AcquisitionWorker.DoWork
         Dim cControl As Control
@@ -556,19 +562,21 @@ Partial Public Class MainForm
         System.Threading.Thread.Sleep(1000)
         Do While IsRunning
             Dim indLogNow As Integer = SampleCount - 1
-            For kk = 1 To DisplayChannels.Count
-                Dim tempSingleValue As Single = rSingle(kk - 1, SampleBlocks(indLogNow).RawValues(kk - 1))
-                If DisplayChannels(kk - 1).DecimalPlaces = 0 Then
-                    labelArray(kk - 1).Text = tempSingleValue.ToString("0x")
-                ElseIf DisplayChannels(kk - 1).DecimalPlaces = 1 Then
-                    labelArray(kk - 1).Text = tempSingleValue.ToString("0.0")
-                ElseIf DisplayChannels(kk - 1).DecimalPlaces = 2 Then
-                    labelArray(kk - 1).Text = tempSingleValue.ToString("0.00")
-                ElseIf DisplayChannels(kk - 1).DecimalPlaces = 3 Then
-                    labelArray(kk - 1).Text = tempSingleValue.ToString("0.000")
-                Else : labelArray(kk - 1).Text = tempSingleValue.ToString("0x")
-                End If
-            Next kk
+            Invoke(New MethodInvoker(Sub()
+                For kk = 1 To DisplayChannels.Count
+                    Dim tempSingleValue As Single = rSingle(kk - 1, SampleBlocks(indLogNow).RawValues(kk - 1))
+                    If DisplayChannels(kk - 1).DecimalPlaces = 0 Then
+                        labelArray(kk - 1).Text = tempSingleValue.ToString("0x")
+                    ElseIf DisplayChannels(kk - 1).DecimalPlaces = 1 Then
+                        labelArray(kk - 1).Text = tempSingleValue.ToString("0.0")
+                    ElseIf DisplayChannels(kk - 1).DecimalPlaces = 2 Then
+                        labelArray(kk - 1).Text = tempSingleValue.ToString("0.00")
+                    ElseIf DisplayChannels(kk - 1).DecimalPlaces = 3 Then
+                        labelArray(kk - 1).Text = tempSingleValue.ToString("0.000")
+                    Else : labelArray(kk - 1).Text = tempSingleValue.ToString("0x")
+                    End If
+                Next kk
+            End Sub))
 
             System.Threading.Thread.Sleep(250)
         Loop
@@ -577,7 +585,8 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Export runs only when samples exist and the checkbox is set. It writes a header of display
     ''' names, then one row per sample converted through rSingle with the current channel
-    ''' definitions. For example, two channels give the header "Speed,Temp".
+    ''' definitions, written with a decimal point so that commas only separate the fields. For
+    ''' example, two channels give the header "Speed,Temp".
     ''' </summary>
     Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles AcquisitionWorker.RunWorkerCompleted
         If SampleCount > 0 Then
@@ -599,9 +608,9 @@ Partial Public Class MainForm
                 For rName = 1 To SampleCount
                     fLine = String.Empty
                     For kk = 1 To DisplayChannels.Count - 1
-                        fLine &= rSingle(kk - 1, SampleBlocks(rName - 1).RawValues(kk - 1)) & ","
+                        fLine &= rSingle(kk - 1, SampleBlocks(rName - 1).RawValues(kk - 1)).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     Next kk
-                    fLine &= rSingle(DisplayChannels.Count - 1, SampleBlocks(rName - 1).RawValues(DisplayChannels.Count - 1))
+                    fLine &= rSingle(DisplayChannels.Count - 1, SampleBlocks(rName - 1).RawValues(DisplayChannels.Count - 1)).ToString(Globalization.CultureInfo.InvariantCulture)
                     fOutStream.WriteLine(fLine)
                 Next rName
                 fOutStream.Close()

@@ -57,6 +57,11 @@ Public Class PanelTests
             form.AddGroupMenuItem.PerformClick()
             Assert.Single(MainForm.DisplayChannels)
             Assert.Null(form.Controls("group2"))
+            ' The drag arrays and sample blocks hold 12 panels, so a 13th is refused.
+            MainForm.DisplayChannels = Enumerable.Repeat(MainForm.DisplayChannels(0), 12).ToArray()
+            Answer("Warning", Nothing, "OK")
+            form.AddGroupMenuItem.PerformClick()
+            Assert.Equal(12, MainForm.DisplayChannels.Count)
         End Using
     End Sub
 

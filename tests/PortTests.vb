@@ -39,6 +39,8 @@ Public Class PortTests
 
     <Fact>
     Public Sub StartPollsTheUnitAndShowsItsValuesUntilStopped()
+        ' The labels belong to the UI thread: a write from another thread throws.
+        Control.CheckForIllegalCrossThreadCalls = True
         Using form = ShowWithLayout()
             form.StartButton.PerformClick()
             WaitUntil(Function() MainForm.SampleCount >= 2)
@@ -55,6 +57,8 @@ Public Class PortTests
     <Fact>
     Public Sub StoppingWithRewriteTickedExportsEverySample()
         Using form = ShowWithLayout()
+            ' Temp becomes 650 / 100 - 40 = -33.5, whose decimal separator must not be a comma.
+            MainForm.DisplayChannels(0).ScaleDenominator = 100
             form.LogCheckBox.Checked = True
             form.StartButton.PerformClick()
             WaitUntil(Function() MainForm.SampleCount >= 2)
@@ -66,7 +70,7 @@ Public Class PortTests
             Dim lines = IO.File.ReadAllLines(export)
             Assert.Equal("Temp,Trim,Fan", lines(0))
             Assert.Equal(MainForm.SampleCount, lines.Length - 1)
-            Assert.All(lines.Skip(1), Sub(row) Assert.Equal("25,-10,1", row))
+            Assert.All(lines.Skip(1), Sub(row) Assert.Equal("-33.5,-10,1", row))
         End Using
     End Sub
 
