@@ -18,12 +18,13 @@ Partial Public Module PasswordPrompt
         FormPassword.Show()
 
         ' The caller is blocked here while DoEvents keeps the form responsive, until
-        ' PromptAccepted becomes true.
-        Do While Not PromptAccepted
+        ' PromptAccepted or, when the form is closed, PromptCancelled becomes true. A cancelled
+        ' prompt returns CStr(False).
+        Do While Not PromptAccepted And Not PromptCancelled
             Application.DoEvents()
         Loop
 
-        Result = FormPassword.PasswordAccepted()
+        If PromptAccepted Then Result = FormPassword.PasswordAccepted()
 
         Return Result
     End Function
@@ -71,6 +72,10 @@ Partial Public Module PasswordPrompt
                 PromptAccepted = True
                 Me.Hide()
             End If
+        End Sub
+
+        Private Sub PasswordForm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+            PromptCancelled = True
         End Sub
 
         Function PasswordAccepted() As String

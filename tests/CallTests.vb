@@ -23,6 +23,9 @@ Public Class CallTests
 
     <Fact>
     Public Sub RequestPasswordReturnsWhatWasTypedEachTime()
+        ' Closing the prompt without Enter ends the wait with no password.
+        WhenShown("Password", Sub(prompt) prompt.Close())
+        Assert.Equal(CStr(False), PasswordPrompt.RequestPassword())
         For Each typed In {"secret", "other"}
             WhenShown("Password", Sub(prompt)
                                       prompt.Controls("TBPass").Text = typed
