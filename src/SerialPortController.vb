@@ -172,16 +172,19 @@ Module SerialPortController
             Exit Sub
         End If
 
-        Dim subKeyNames() As String = key.GetSubKeyNames
+        ' The device map lists each port as a value, named after its device.
+        Dim subKeyNames() As String = key.GetValueNames
 
         ' The loop bound and subKeyNames are read before key is reassigned below. Reassigning key
         ' therefore does not change the iteration.
-        For keyIndex = 1 To key.SubKeyCount
+        For keyIndex = 1 To key.ValueCount
             registryValue = String.Empty
 
+            key?.Close()
             key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & subKeyNames(keyIndex - 1))
 
-            registryValue = key.GetValue("FriendlyName")
+            ' A device without an Enum key gives Nothing, and the loop goes on to the next port.
+            registryValue = key?.GetValue("FriendlyName")
 
             If IsNothing(registryValue) Then
                 Continue For
@@ -194,6 +197,7 @@ Module SerialPortController
             PortName = comName
             found = False
 
+            key.Close()
             key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\ControlSet001\Services\Prolific")
 
             If IsNothing(key) Then
@@ -223,6 +227,7 @@ Module SerialPortController
             End If
 
         Next
+        key?.Close()
 
         If found = False AndAlso IsNothing(registryValue) Then
             If showMessages Then

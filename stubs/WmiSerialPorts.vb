@@ -13,7 +13,7 @@ Module WmiSerialPorts
             Dim ports As New List(Of SerialPortInstance)
             Dim map = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
             If map Is Nothing Then Return ports
-            For Each device In map.GetSubKeyNames()
+            For Each device In map.GetValueNames()
                 Dim key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & device)
                 If key IsNot Nothing Then ports.Add(New SerialPortInstance With {.Name = key.GetValue("FriendlyName")})
             Next

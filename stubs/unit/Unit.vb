@@ -13,12 +13,14 @@ Module Unit
 
     Sub Main(args As String())
         Dim machine = Microsoft.Win32.Registry.LocalMachine
-        machine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM\" & Device).Close()
+        Dim map = machine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+        map.SetValue(Device, args(2))
         Dim friendly = machine.CreateSubKey("SYSTEM\CurrentControlSet\Enum\" & Device)
         friendly.SetValue("FriendlyName", "Prolific USB-to-Serial Comm Port (" & args(2) & ")")
         Dim prolific = machine.CreateSubKey("SYSTEM\ControlSet001\Services\Prolific")
         prolific.SetValue(Device, args(2))
         ' Mono writes a key's values to its file some 3 s later unless that key itself is flushed.
+        map.Flush()
         friendly.Flush()
         prolific.Flush()
         Serve(args(0), args(1))
