@@ -228,7 +228,7 @@ Partial Public NotInheritable Class MainForm2
                     AppendLog(StringDecryptor.DecodeString(-338764172) & entryIndex & StringDecryptor.DecodeString(-338764142) & EntryCodes(entryIndex - 1))
                     Application.DoEvents()
                 Else
-                    AppendLog(StringDecryptor.DecodeString(-338768640) & EntryCodes(entryIndex - 1) & StringDecryptor.DecodeString(-338764147))
+                    AppendLog(StringDecryptor.DecodeString(-338768640) & entryIndex & StringDecryptor.DecodeString(-338764147))
                     Exit Sub
                 End If
             End If
@@ -284,9 +284,9 @@ Partial Public NotInheritable Class MainForm2
             ReDim Preserve package(package.Count + entryBytes.Count + 1 + 4 - 1)
             package(pos) = 0
             package(pos + 1) = (entryBytes.Count >> 24)
-            package(pos + 2) = (entryBytes.Count >> 16)
-            package(pos + 3) = (entryBytes.Count >> 8)
-            package(pos + 4) = (entryBytes.Count)
+            package(pos + 2) = (entryBytes.Count >> 16) And 255
+            package(pos + 3) = (entryBytes.Count >> 8) And 255
+            package(pos + 4) = (entryBytes.Count) And 255
             ' After the loop, pos equals the package length.
             pos = pos + 5
             For copyIndex As Integer = 1 To entryBytes.Count
@@ -474,7 +474,8 @@ Partial Public NotInheritable Class MainForm2
                 If packetLength > 0 Then SerialPortController.TrySend(command) : command = String.Empty
                 offset = offset + chunkLength
                 remaining = remaining - chunkLength
-                ProgressIndicator.Value = CInt(offset / total * 100)
+                ' offset also counts the count byte and the five-byte header of each block so far.
+                ProgressIndicator.Value = CInt((offset - 1 - 5 * blockIndex) / total * 100)
                 AckPending = False
             End While
         Next
@@ -557,7 +558,8 @@ Partial Public NotInheritable Class MainForm2
                         If _firmwareVersion < 2.004 Then
                         Else
                             raw = New Byte(1023) {}
-                            packed = New Byte(1023) {}
+                            ' The 1152-byte output leaves 128 bytes beyond the 1024 input bytes.
+                            packed = New Byte(1151) {}
 
                             If encoded Then
                                 CopyEncoded(data, offset, 1024, block)
