@@ -3,7 +3,7 @@ Partial Public NotInheritable Class MainForm2
 
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.Controller = New MenuController()
+        Me.MainMenu = New System.Windows.Forms.MenuStrip()
         Me.PrimaryMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.CloseMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ProgressIndicator = New System.Windows.Forms.ProgressBar()
@@ -11,15 +11,15 @@ Partial Public NotInheritable Class MainForm2
         Me.SizeLabel = New System.Windows.Forms.Label()
         Me.LogBox = New System.Windows.Forms.TextBox()
         Me.SaveDialog = New System.Windows.Forms.SaveFileDialog()
-        Me.Controller.SuspendLayout()
+        Me.MainMenu.SuspendLayout()
         Me.SuspendLayout()
         '
-        'Controller
+        'MainMenu
         '
-        Me.Controller.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PrimaryMenuItem, Me.CloseMenuItem})
-        Me.Controller.Location = New System.Drawing.Point(0, 0)
-        Me.Controller.Name = "Controller"
-        Me.Controller.Size = New System.Drawing.Size(384, 24)
+        Me.MainMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.PrimaryMenuItem, Me.CloseMenuItem})
+        Me.MainMenu.Location = New System.Drawing.Point(0, 0)
+        Me.MainMenu.Name = "MainMenu"
+        Me.MainMenu.Size = New System.Drawing.Size(384, 24)
         '
         'PrimaryMenuItem
         '
@@ -65,19 +65,19 @@ Partial Public NotInheritable Class MainForm2
         Me.Controls.Add(Me.SizeLabel)
         Me.Controls.Add(Me.InfoLabel)
         Me.Controls.Add(Me.ProgressIndicator)
-        Me.Controls.Add(Me.Controller)
-        Me.MainMenuStrip = Me.Controller
+        Me.Controls.Add(Me.MainMenu)
+        Me.MainMenuStrip = Me.MainMenu
         Me.Name = "MainForm2"
         Me.Text = "Update unit"
-        Me.Controller.ResumeLayout(False)
-        Me.Controller.PerformLayout()
+        Me.MainMenu.ResumeLayout(False)
+        Me.MainMenu.PerformLayout()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
     Friend WithEvents PrimaryMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents CloseMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents Controller As MenuController
+    Friend WithEvents MainMenu As System.Windows.Forms.MenuStrip
     Friend WithEvents ProgressIndicator As System.Windows.Forms.ProgressBar
     Friend WithEvents InfoLabel As System.Windows.Forms.Label
     Friend WithEvents SizeLabel As System.Windows.Forms.Label
