@@ -45,7 +45,7 @@ Partial Class MainForm
         Me.MainMenu.BackColor = System.Drawing.SystemColors.ControlLight
         Me.MainMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileMenu, Me.EditMenu})
         Me.MainMenu.Location = New System.Drawing.Point(0, 0)
-        Me.MainMenu.Name = "MenuStrip1"
+        Me.MainMenu.Name = "MainMenu"
         Me.MainMenu.Size = New System.Drawing.Size(553, 24)
         Me.MainMenu.TabIndex = 0
         Me.MainMenu.Text = "MenuStrip1"
@@ -53,13 +53,13 @@ Partial Class MainForm
         'FileMenu
         '
         Me.FileMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenMenuItem, Me.UpdateMenuItem})
-        Me.FileMenu.Name = "ToolStripMenuItem1"
+        Me.FileMenu.Name = "FileMenu"
         Me.FileMenu.Size = New System.Drawing.Size(37, 20)
         Me.FileMenu.Text = "File"
         '
         'OpenMenuItem
         '
-        Me.OpenMenuItem.Name = "ОткрытьToolStripMenuItem"
+        Me.OpenMenuItem.Name = "OpenMenuItem"
         Me.OpenMenuItem.Size = New System.Drawing.Size(103, 22)
         Me.OpenMenuItem.Text = "Open"
         '
@@ -72,25 +72,25 @@ Partial Class MainForm
         'EditMenu
         '
         Me.EditMenu.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.LoadLayoutMenuItem, Me.SaveMenuItem, Me.AddGroupMenuItem, Me.RemoveGroupMenuItem})
-        Me.EditMenu.Name = "ToolStripMenuItem2"
+        Me.EditMenu.Name = "EditMenu"
         Me.EditMenu.Size = New System.Drawing.Size(55, 20)
         Me.EditMenu.Text = "Edit"
         '
         'LoadLayoutMenuItem
         '
-        Me.LoadLayoutMenuItem.Name = "setDblClickEditor"
+        Me.LoadLayoutMenuItem.Name = "LoadLayoutMenuItem"
         Me.LoadLayoutMenuItem.Size = New System.Drawing.Size(162, 22)
         Me.LoadLayoutMenuItem.Text = "Open"
         '
         'SaveMenuItem
         '
-        Me.SaveMenuItem.Name = "companyEditor"
+        Me.SaveMenuItem.Name = "SaveMenuItem"
         Me.SaveMenuItem.Size = New System.Drawing.Size(162, 22)
         Me.SaveMenuItem.Text = "Company set"
         '
         'AddGroupMenuItem
         '
-        Me.AddGroupMenuItem.Name = "updatesEditor"
+        Me.AddGroupMenuItem.Name = "AddGroupMenuItem"
         Me.AddGroupMenuItem.Size = New System.Drawing.Size(162, 22)
         Me.AddGroupMenuItem.Text = "Updates set"
         '
@@ -101,7 +101,7 @@ Partial Class MainForm
         'StartButton
         '
         Me.StartButton.Location = New System.Drawing.Point(124, 0)
-        Me.StartButton.Name = "Button1"
+        Me.StartButton.Name = "StartButton"
         Me.StartButton.Size = New System.Drawing.Size(75, 23)
         Me.StartButton.TabIndex = 1
         Me.StartButton.Text = "Start"
@@ -114,7 +114,7 @@ Partial Class MainForm
         Me.StatusLabel.Font = New System.Drawing.Font("Microsoft Sans Serif", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.StatusLabel.ForeColor = System.Drawing.SystemColors.ControlText
         Me.StatusLabel.Location = New System.Drawing.Point(391, 4)
-        Me.StatusLabel.Name = "Label1"
+        Me.StatusLabel.Name = "StatusLabel"
         Me.StatusLabel.Size = New System.Drawing.Size(49, 16)
         Me.StatusLabel.TabIndex = 2
         Me.StatusLabel.Text = "Ready"
@@ -127,7 +127,7 @@ Partial Class MainForm
         Me.LogCheckBox.AutoSize = True
         Me.LogCheckBox.BackColor = System.Drawing.SystemColors.ControlLight
         Me.LogCheckBox.Location = New System.Drawing.Point(205, 4)
-        Me.LogCheckBox.Name = "updateReadNames"
+        Me.LogCheckBox.Name = "LogCheckBox"
         Me.LogCheckBox.Size = New System.Drawing.Size(72, 17)
         Me.LogCheckBox.TabIndex = 4
         Me.LogCheckBox.Text = "Rewrite"
@@ -135,7 +135,7 @@ Partial Class MainForm
         '
         'RemoveGroupMenuItem
         '
-        Me.RemoveGroupMenuItem.Name = "closeAll"
+        Me.RemoveGroupMenuItem.Name = "RemoveGroupMenuItem"
         Me.RemoveGroupMenuItem.Size = New System.Drawing.Size(162, 22)
         Me.RemoveGroupMenuItem.Text = "Close all"
         '

@@ -17,7 +17,7 @@ Partial Public Class MainForm
     Public Shared SampleBlocks As SampleBlock()
     Public Shared SampleCount As Integer
 
-    Private Sub GroupBox1_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub GroupBox_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         Dim screenLocation As Point = PointToScreen(e.Location)
         Dim sGroupNumber As GroupBox = sender
         ' Panel names are "group" followed by the number. Mid from position 6 drops the five
@@ -27,13 +27,13 @@ Partial Public Class MainForm
         mouseLocation(groupNumber - 1) = screenLocation
         mouseIsDown(groupNumber - 1) = True
     End Sub
-    Private Sub GroupBox1_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub GroupBox_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         Dim sGroupNumber As GroupBox = sender
         Dim groupNumber As Integer = Val(Mid(sender.Name, 6, sender.Name.ToString.Length - 5))
         mouseIsDown(groupNumber - 1) = False
     End Sub
 
-    Private Sub GroupBox1_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub GroupBox_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         Dim sGroupNumber As GroupBox = sender
         Dim groupNumber As Integer = Val(Mid(sender.Name, 6, sender.Name.ToString.Length - 5))
         If e.Button = Windows.Forms.MouseButtons.Left Then
@@ -107,7 +107,7 @@ Partial Public Class MainForm
         End If
         Return ok
     End Function
-    Private Sub Button2_Click(sender As Object, e As EventArgs) Handles OpenMenuItem.Click
+    Private Sub OpenMenuItem_Click(sender As Object, e As EventArgs) Handles OpenMenuItem.Click
         OpenFileDialog.Title = "Open File"
         OpenFileDialog.FileName = String.Empty
         OpenFileDialog.CheckFileExists = True
@@ -152,7 +152,7 @@ Partial Public Class MainForm
         fInput.Close()
     End Sub
 
-    Private Sub setDblClickEditor_Click(sender As Object, e As EventArgs) Handles LoadLayoutMenuItem.Click
+    Private Sub LoadLayoutMenuItem_Click(sender As Object, e As EventArgs) Handles LoadLayoutMenuItem.Click
         OpenFileDialog.Title = "Open File"
         OpenFileDialog.FileName = String.Empty
         OpenFileDialog.CheckFileExists = True
@@ -245,7 +245,7 @@ Partial Public Class MainForm
             End If
         Next
     End Sub
-    Private Sub companyEditor_Click(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
+    Private Sub SaveMenuItem_Click(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
         SaveFileDialog.FileName = String.Empty
         SaveFileDialog.Filter = "Текст (*.txt)|*.txt|All files (*.*)|*.*"
         Dim tkAns = SaveFileDialog.ShowDialog()
@@ -412,9 +412,9 @@ Partial Public Class MainForm
         newGroupBox.Tag = groupNumberTotal.ToString
         newGroupBox.Text = txName
         newGroupBox.Location = New Point(groupNumber, groupNumberGeo)
-        AddHandler newGroupBox.MouseDown, AddressOf GroupBox1_MouseDown
-        AddHandler newGroupBox.MouseUp, AddressOf GroupBox1_MouseUp
-        AddHandler newGroupBox.MouseMove, AddressOf GroupBox1_MouseMove
+        AddHandler newGroupBox.MouseDown, AddressOf GroupBox_MouseDown
+        AddHandler newGroupBox.MouseUp, AddressOf GroupBox_MouseUp
+        AddHandler newGroupBox.MouseMove, AddressOf GroupBox_MouseMove
 
         Dim txL1 As New Label
         txL1.Name = "L2"
@@ -439,14 +439,14 @@ Partial Public Class MainForm
         Me.Controls(newGroupBox.Name).BringToFront()
     End Sub
 
-    Private Sub setToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AddGroupMenuItem.Click
+    Private Sub AddGroupMenuItem_Click(sender As Object, e As EventArgs) Handles AddGroupMenuItem.Click
         createTxGroupBox(True, 0, 0, 0, String.Empty, String.Empty)
     End Sub
     ''' <summary>
     ''' Only the highest-numbered panel and the last channel are removed. This keeps panel numbers
     ''' contiguous from 1 to Count, which the Tag - 1 indexing in the polling worker depends on.
     ''' </summary>
-    Private Sub deleteToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles RemoveGroupMenuItem.Click
+    Private Sub RemoveGroupMenuItem_Click(sender As Object, e As EventArgs) Handles RemoveGroupMenuItem.Click
         If DisplayChannels.Count = 0 Then Exit Sub
         Dim messageNumberDown As Integer = DisplayChannels.Count - 1
         ' With one channel left this gives ReDim (-1), an empty array.
@@ -465,7 +465,7 @@ Partial Public Class MainForm
     ''' Starts polling when idle and otherwise calls ExitBuffer. Polling needs at least one panel
     ''' and a connected port.
     ''' </summary>
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles StartButton.Click
+    Private Sub StartButton_Click(sender As Object, e As EventArgs) Handles StartButton.Click
         If DisplayChannels.Count = 0 Then
             StatusLabel.Text = "There are no signals to poll"
             Exit Sub
@@ -548,7 +548,7 @@ Partial Public Class MainForm
     ''' the newest sample block, SampleCount - 1, while IsRunning holds, on the UI thread that owns
     ''' them.
     ''' </summary>
-    Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles AcquisitionWorker.DoWork
+    Private Sub AcquisitionWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles AcquisitionWorker.DoWork
         Dim cControl As Control
         Dim labelArrayCount As Integer
         Dim labelArray(DisplayChannels.Count - 1) As Label
@@ -588,7 +588,7 @@ Partial Public Class MainForm
     ''' definitions, written with a decimal point so that commas only separate the fields. For
     ''' example, two channels give the header "Speed,Temp".
     ''' </summary>
-    Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles AcquisitionWorker.RunWorkerCompleted
+    Private Sub AcquisitionWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles AcquisitionWorker.RunWorkerCompleted
         If SampleCount > 0 Then
             If LogCheckBox.Checked Then
                 SaveFileDialog.FileName = String.Empty
