@@ -19,7 +19,6 @@ Partial Public Class MainForm
 
     Private Sub GroupBox_MouseDown(sender As Object, e As System.Windows.Forms.MouseEventArgs)
         Dim screenLocation As Point = PointToScreen(e.Location)
-        Dim sGroupNumber As GroupBox = sender
         ' Panel names are "group" followed by the number. Mid from position 6 drops the five
         ' letters, so "group3" gives 3 and index 2. Numbers must be 1 to 12 to index the drag
         ' arrays sized in Main_Load.
@@ -28,20 +27,19 @@ Partial Public Class MainForm
         mouseIsDown(groupNumber - 1) = True
     End Sub
     Private Sub GroupBox_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs)
-        Dim sGroupNumber As GroupBox = sender
         Dim groupNumber As Integer = Val(Mid(sender.Name, 6, sender.Name.ToString.Length - 5))
         mouseIsDown(groupNumber - 1) = False
     End Sub
 
     Private Sub GroupBox_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs)
-        Dim sGroupNumber As GroupBox = sender
+        Dim panel As GroupBox = sender
         Dim groupNumber As Integer = Val(Mid(sender.Name, 6, sender.Name.ToString.Length - 5))
         If e.Button = Windows.Forms.MouseButtons.Left Then
             If mouseIsDown(groupNumber - 1) Then
                 Dim locationNow As Point = PointToScreen(e.Location)
                 ' The panel moves by the screen offset between the current point and the point
                 ' stored when the button went down.
-                sGroupNumber.Location += locationNow - mouseLocation(groupNumber - 1)
+                panel.Location += locationNow - mouseLocation(groupNumber - 1)
             End If
         End If
     End Sub
@@ -85,12 +83,11 @@ Partial Public Class MainForm
     ''' while Val turns non-numeric text into 0.
     ''' </summary>
     Private Function customFileLineParser(ByRef fIGEO As ChannelDefinition, ByVal sLine As String) As Boolean
-        Dim stringLine As String = sLine
         Dim sSplit As String()
         Dim ok As Boolean
         Dim strReplacer As Char() = New Char(0) {}
         strReplacer(0) = ","
-        sSplit = stringLine.Split(strReplacer)
+        sSplit = sLine.Split(strReplacer)
         ok = False
         If sSplit.Count = 14 AndAlso (sSplit(0) = "defIGEOItem" Or sSplit(0) = "defIGEOItemTX") Then
             fIGEO.ChannelName = sSplit(1)
@@ -159,20 +156,20 @@ Partial Public Class MainForm
         OpenFileDialog.Filter = "Текст (*.txt)|*.txt|All files (*.*)|*.*"
         OpenFileDialog.ShowDialog()
         If OpenFileDialog.FileName = String.Empty Then Exit Sub
-        Dim groupNumberTotal As Integer
-        Dim containsSymbols As Char() = New Char(0) {}
-        containsSymbols(0) = ","
+        Dim groupNumber As Integer
+        Dim strReplacer As Char() = New Char(0) {}
+        strReplacer(0) = ","
         ' ToArray takes a snapshot, so disposing panels, which removes them, does not change the
         ' collection being enumerated.
-        For Each groupNumberKiller As Control In Me.Controls.Cast(Of Control)().ToArray()
-            If TypeOf groupNumberKiller Is GroupBox Then
-                groupNumberKiller.Dispose()
+        For Each cControl As Control In Me.Controls.Cast(Of Control)().ToArray()
+            If TypeOf cControl Is GroupBox Then
+                cControl.Dispose()
             End If
         Next
         Dim fInput As New StreamReader(OpenFileDialog.FileName)
         Dim linesUnfiltered As String
         Dim lineParts As String()
-        Dim fInputCount As Integer = 1
+        Dim rxCount As Integer = 1
         Dim txCount As Integer = 1
         Do Until fInput.EndOfStream
             linesUnfiltered = fInput.ReadLine()
@@ -180,17 +177,17 @@ Partial Public Class MainForm
             ' line matches no branch, so it is skipped too.
             If InStr(linesUnfiltered, "MainFormWidth", CompareMethod.Text) = 1 Then
             ElseIf InStr(linesUnfiltered, "IGEOItemNumber", CompareMethod.Text) = 1 Then
-                lineParts = linesUnfiltered.Split(containsSymbols)
+                lineParts = linesUnfiltered.Split(strReplacer)
                 Dim rxTotal As Integer = Val(lineParts(1))
                 ' Count headers presize the arrays. The counters below fill them, grow them if the
                 ' file holds more items, and the trim after the loop drops unused slots.
                 ReDim rxEvents(rxTotal - 1)
             ElseIf InStr(linesUnfiltered, "IGEOTXItemNumber", CompareMethod.Text) = 1 Then
-                lineParts = linesUnfiltered.Split(containsSymbols)
+                lineParts = linesUnfiltered.Split(strReplacer)
                 Dim txTotal As Integer = Val(lineParts(1))
                 ReDim DisplayChannels(txTotal - 1)
             ElseIf InStr(linesUnfiltered, "defIGEOFormSize", CompareMethod.Text) = 1 Then
-                lineParts = linesUnfiltered.Split(containsSymbols)
+                lineParts = linesUnfiltered.Split(strReplacer)
                 Me.Width = Val(lineParts(1))
                 Me.Height = Val(lineParts(2))
             ElseIf InStr(linesUnfiltered, "defIGEOItemTX", CompareMethod.Text) = 1 Then
@@ -199,31 +196,31 @@ Partial Public Class MainForm
                     txCount += 1
                 End If
             ElseIf InStr(linesUnfiltered, "defIGEOItem", CompareMethod.Text) = 1 Then
-                If fInputCount > rxEvents.Count Then
-                    ReDim Preserve rxEvents(fInputCount - 1)
+                If rxCount > rxEvents.Count Then
+                    ReDim Preserve rxEvents(rxCount - 1)
                 End If
                 ' The counter advances only on a successful parse, so the slot of a rejected line
                 ' is reused by the next item line.
-                If customFileLineParser(rxEvents(fInputCount - 1), linesUnfiltered) Then
-                    fInputCount += 1
+                If customFileLineParser(rxEvents(rxCount - 1), linesUnfiltered) Then
+                    rxCount += 1
                 End If
             ElseIf InStr(linesUnfiltered, "defIGEOFormPosition", CompareMethod.Text) = 1 Then
-                lineParts = linesUnfiltered.Split(containsSymbols)
-                groupNumberTotal = Val(lineParts(1))
-                Dim groupNumber As Integer = Val(lineParts(2))
-                Dim groupNumberGeo As Integer = Val(lineParts(3))
+                lineParts = linesUnfiltered.Split(strReplacer)
+                groupNumber = Val(lineParts(1))
+                Dim x As Integer = Val(lineParts(2))
+                Dim y As Integer = Val(lineParts(3))
                 ' Field 1 is the 1-based panel number used to index DisplayChannels. A position
                 ' line therefore needs its defIGEOItemTX line earlier in the file, and the save
                 ' handler writes them in that order.
-                createTxGroupBox(False, groupNumberTotal, groupNumber, groupNumberGeo, DisplayChannels(groupNumberTotal - 1).DisplayName, DisplayChannels(groupNumberTotal - 1).Unit)
+                createTxGroupBox(False, groupNumber, x, y, DisplayChannels(groupNumber - 1).DisplayName, DisplayChannels(groupNumber - 1).Unit)
             End If
         Loop
         fInput.Close()
 
-        ' fInputCount - 1 is the number of items parsed. With a header of 5 and 3 items parsed,
+        ' rxCount - 1 is the number of items parsed. With a header of 5 and 3 items parsed,
         ' this keeps rxEvents(0..2). With none parsed, it becomes an empty array.
-        If fInputCount - 1 < rxEvents.Count Then
-            ReDim Preserve rxEvents(fInputCount - 1 - 1)
+        If rxCount - 1 < rxEvents.Count Then
+            ReDim Preserve rxEvents(rxCount - 1 - 1)
         End If
         If txCount - 1 < DisplayChannels.Count Then
             ReDim Preserve DisplayChannels(txCount - 1 - 1)
@@ -248,8 +245,8 @@ Partial Public Class MainForm
     Private Sub SaveMenuItem_Click(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
         SaveFileDialog.FileName = String.Empty
         SaveFileDialog.Filter = "Текст (*.txt)|*.txt|All files (*.*)|*.*"
-        Dim tkAns = SaveFileDialog.ShowDialog()
-        If tkAns = Windows.Forms.DialogResult.Cancel Then Exit Sub
+        Dim answer = SaveFileDialog.ShowDialog()
+        If answer = Windows.Forms.DialogResult.Cancel Then Exit Sub
         Dim fOutStream As StreamWriter = New StreamWriter(SaveFileDialog.FileName)
         fOutStream.WriteLine("MainFormWidth")
         fOutStream.WriteLine("MainFormHeight")
@@ -292,10 +289,10 @@ Partial Public Class MainForm
             fOutStream.WriteLine(cLine)
         Next
 
-        For Each Groupie As Control In Me.Controls
-            If TypeOf Groupie Is GroupBox Then
+        For Each cControl As Control In Me.Controls
+            If TypeOf cControl Is GroupBox Then
                 ' Tag is the 1-based panel number read back as field 1 of defIGEOFormPosition.
-                Dim lineFinal As String = "defIGEOFormPosition" & "," & Groupie.Tag & "," & Groupie.Location.X.ToString & "," & Groupie.Location.Y.ToString
+                Dim lineFinal As String = "defIGEOFormPosition" & "," & cControl.Tag & "," & cControl.Location.X.ToString & "," & cControl.Location.Y.ToString
                 fOutStream.WriteLine(lineFinal)
             End If
         Next
@@ -308,8 +305,7 @@ Partial Public Class MainForm
     ''' SelectedIndex = 0 on an empty list throws. Callers check rxEvents.Count first, and both
     ''' loaders build one section name for every distinct ChannelName.
     ''' </summary>
-    Private Function findTxByRxName(ByVal elementNumberI As Integer) As Boolean
-        Dim elementNumber As Integer = elementNumberI
+    Private Function findTxByRxName(ByVal elementNumber As Integer) As Boolean
         Dim changeMade As Boolean = False
         selectionDialog._channelComboBox.Items.Clear()
         For lName = 1 To sectionNames.Count
@@ -362,20 +358,17 @@ Partial Public Class MainForm
         txLabel.Capture = False
         If findTxByRxName(txNumber) Then
             txGroup.Text = DisplayChannels(txNumber - 1).DisplayName
-            Dim txLabel1 As Label = CType(txGroup.Controls("L2"), Label)
-            txLabel1.Text = "0x"
+            Dim valueLabel As Label = CType(txGroup.Controls("L2"), Label)
+            valueLabel.Text = "0x"
             ' Tag keeps the hex address. The polling worker compares it with DisplayChannels to
             ' check that the label and channel belong together.
-            txLabel1.Tag = DisplayChannels(txNumber - 1).Address.ToString("X2")
+            valueLabel.Tag = DisplayChannels(txNumber - 1).Address.ToString("X2")
 
-            Dim txLabel2 As Label = CType(txGroup.Controls("LType"), Label)
-            txLabel2.Text = DisplayChannels(txNumber - 1).Unit
+            Dim unitLabel As Label = CType(txGroup.Controls("LType"), Label)
+            unitLabel.Text = DisplayChannels(txNumber - 1).Unit
         End If
     End Sub
-    Private Sub createTxGroupBox(ByVal mkNew As Boolean, ByVal groupNumberTotalI As Integer, ByVal groupNumberI As Integer, ByVal groupNumberGeoI As Integer, ByVal txName As String, ByVal txType As String)
-        Dim groupNumberTotal As Integer = groupNumberTotalI
-        Dim groupNumber As Integer = groupNumberI
-        Dim groupNumberGeo As Integer = groupNumberGeoI
+    Private Sub createTxGroupBox(ByVal mkNew As Boolean, ByVal groupNumber As Integer, ByVal x As Integer, ByVal y As Integer, ByVal txName As String, ByVal txType As String)
         If mkNew Then
             If rxEvents.Count = 0 Then
                 MsgBox("There are no signals", MsgBoxStyle.OkOnly, "Warning")
@@ -388,19 +381,19 @@ Partial Public Class MainForm
             End If
             ' A new panel takes number Count + 1 and is staggered 10 pixels per existing panel.
             ' With two panels, the new one goes to (50, 50).
-            groupNumberTotal = DisplayChannels.Count
-            groupNumberTotal += 1
-            groupNumber = 30 + DisplayChannels.Count * 10
-            groupNumberGeo = 30 + DisplayChannels.Count * 10
+            groupNumber = DisplayChannels.Count
+            groupNumber += 1
+            x = 30 + DisplayChannels.Count * 10
+            y = 30 + DisplayChannels.Count * 10
             ' The slot is added before the dialog so findTxByRxName can write into it. On cancel
             ' it is removed again, and with a first panel this leaves an empty array.
-            ReDim Preserve DisplayChannels(groupNumberTotal - 1)
-            If Not findTxByRxName(groupNumberTotal) Then
-                ReDim Preserve DisplayChannels(groupNumberTotal - 2)
+            ReDim Preserve DisplayChannels(groupNumber - 1)
+            If Not findTxByRxName(groupNumber) Then
+                ReDim Preserve DisplayChannels(groupNumber - 2)
                 Exit Sub
             End If
-            txName = DisplayChannels(groupNumberTotal - 1).DisplayName
-            txType = DisplayChannels(groupNumberTotal - 1).Unit
+            txName = DisplayChannels(groupNumber - 1).DisplayName
+            txType = DisplayChannels(groupNumber - 1).Unit
         End If
 
         Dim newGroupBox As New GroupBox
@@ -408,10 +401,10 @@ Partial Public Class MainForm
         newGroupBox.Size = New Size(181, 124)
         ' The mouse handlers parse this name and the remove handler searches for it. Tag carries
         ' the same number for saving and for the polling worker.
-        newGroupBox.Name = "group" & groupNumberTotal
-        newGroupBox.Tag = groupNumberTotal.ToString
+        newGroupBox.Name = "group" & groupNumber
+        newGroupBox.Tag = groupNumber.ToString
         newGroupBox.Text = txName
-        newGroupBox.Location = New Point(groupNumber, groupNumberGeo)
+        newGroupBox.Location = New Point(x, y)
         AddHandler newGroupBox.MouseDown, AddressOf GroupBox_MouseDown
         AddHandler newGroupBox.MouseUp, AddressOf GroupBox_MouseUp
         AddHandler newGroupBox.MouseMove, AddressOf GroupBox_MouseMove
@@ -420,7 +413,7 @@ Partial Public Class MainForm
         txL1.Name = "L2"
         txL1.Font = New Font("Microsoft Sans Serif", 36)
         txL1.Text = "0x"
-        txL1.Tag = DisplayChannels(groupNumberTotal - 1).Address.ToString("X2")
+        txL1.Tag = DisplayChannels(groupNumber - 1).Address.ToString("X2")
         txL1.Location = New Point(4, 36)
         txL1.AutoSize = True
         AddHandler txL1.DoubleClick, AddressOf txClick
@@ -448,14 +441,14 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub RemoveGroupMenuItem_Click(sender As Object, e As EventArgs) Handles RemoveGroupMenuItem.Click
         If DisplayChannels.Count = 0 Then Exit Sub
-        Dim messageNumberDown As Integer = DisplayChannels.Count - 1
+        Dim lastIndex As Integer = DisplayChannels.Count - 1
         ' With one channel left this gives ReDim (-1), an empty array.
-        ReDim Preserve DisplayChannels(messageNumberDown - 1)
-        Dim txName As String = "group" & (messageNumberDown + 1).ToString
-        For Each groupNumber As Control In Me.Controls
-            If TypeOf groupNumber Is GroupBox Then
-                If groupNumber.Name = txName Then
-                    Me.Controls.Remove(groupNumber)
+        ReDim Preserve DisplayChannels(lastIndex - 1)
+        Dim txName As String = "group" & (lastIndex + 1).ToString
+        For Each cControl As Control In Me.Controls
+            If TypeOf cControl Is GroupBox Then
+                If cControl.Name = txName Then
+                    Me.Controls.Remove(cControl)
                 End If
             End If
         Next
@@ -490,7 +483,7 @@ Partial Public Class MainForm
     ''' Any other DataType is scaled as Numerator / Denominator * value + Offset. For example, with
     ''' 1/10 and offset -40, raw 650 gives 25.0.
     ''' </summary>
-    Private Function rSingle(ByVal kk As Integer, ByVal tempIGEOValue As UInt32) As Single
+    Private Function convertReading(ByVal kk As Integer, ByVal tempIGEOValue As UInt32) As Single
         Dim tempSingleValue As Single
         ' Widened to Int64 so that a full 32-bit unsigned reading and its signed negative both
         ' fit.
@@ -550,13 +543,13 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub AcquisitionWorker_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles AcquisitionWorker.DoWork
         Dim cControl As Control
-        Dim labelArrayCount As Integer
+        Dim labelIndex As Integer
         Dim labelArray(DisplayChannels.Count - 1) As Label
         For Each cControl In Me.Controls
             If TypeOf cControl Is GroupBox Then
-                labelArrayCount = Val(cControl.Tag - 1)
-                labelArray(labelArrayCount) = Controls.Item(cControl.Name).Controls("L2")
-                If labelArray(labelArrayCount).Tag <> DisplayChannels(labelArrayCount).Address.ToString("X2") Then Stop
+                labelIndex = Val(cControl.Tag - 1)
+                labelArray(labelIndex) = Controls.Item(cControl.Name).Controls("L2")
+                If labelArray(labelIndex).Tag <> DisplayChannels(labelIndex).Address.ToString("X2") Then Stop
             End If
         Next
         System.Threading.Thread.Sleep(1000)
@@ -564,7 +557,7 @@ Partial Public Class MainForm
             Dim indLogNow As Integer = SampleCount - 1
             Invoke(New MethodInvoker(Sub()
                 For kk = 1 To DisplayChannels.Count
-                    Dim tempSingleValue As Single = rSingle(kk - 1, SampleBlocks(indLogNow).RawValues(kk - 1))
+                    Dim tempSingleValue As Single = convertReading(kk - 1, SampleBlocks(indLogNow).RawValues(kk - 1))
                     If DisplayChannels(kk - 1).DecimalPlaces = 0 Then
                         labelArray(kk - 1).Text = tempSingleValue.ToString("0x")
                     ElseIf DisplayChannels(kk - 1).DecimalPlaces = 1 Then
@@ -584,7 +577,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' Export runs only when samples exist and the checkbox is set. It writes a header of display
-    ''' names, then one row per sample converted through rSingle with the current channel
+    ''' names, then one row per sample converted through convertReading with the current channel
     ''' definitions, written with a decimal point so that commas only separate the fields. For
     ''' example, two channels give the header "Speed,Temp".
     ''' </summary>
@@ -593,8 +586,8 @@ Partial Public Class MainForm
             If LogCheckBox.Checked Then
                 SaveFileDialog.FileName = String.Empty
                 SaveFileDialog.Filter = "Текст (*.txt)|*.txt|All files (*.*)|*.*"
-                Dim tkAns As DialogResult = SaveFileDialog.ShowDialog
-                If tkAns = Windows.Forms.DialogResult.Cancel Then Exit Sub
+                Dim answer As DialogResult = SaveFileDialog.ShowDialog
+                If answer = Windows.Forms.DialogResult.Cancel Then Exit Sub
                 Dim fOutStream As New StreamWriter(SaveFileDialog.FileName)
                 Dim fLine As String
                 fLine = String.Empty
@@ -605,14 +598,14 @@ Partial Public Class MainForm
                 Next kk
                 fLine = fLine & DisplayChannels(DisplayChannels.Count - 1).DisplayName
                 fOutStream.WriteLine(fLine)
-                For rName = 1 To SampleCount
+                For sampleNumber = 1 To SampleCount
                     fLine = String.Empty
                     For kk = 1 To DisplayChannels.Count - 1
-                        fLine &= rSingle(kk - 1, SampleBlocks(rName - 1).RawValues(kk - 1)).ToString(Globalization.CultureInfo.InvariantCulture) & ","
+                        fLine &= convertReading(kk - 1, SampleBlocks(sampleNumber - 1).RawValues(kk - 1)).ToString(Globalization.CultureInfo.InvariantCulture) & ","
                     Next kk
-                    fLine &= rSingle(DisplayChannels.Count - 1, SampleBlocks(rName - 1).RawValues(DisplayChannels.Count - 1)).ToString(Globalization.CultureInfo.InvariantCulture)
+                    fLine &= convertReading(DisplayChannels.Count - 1, SampleBlocks(sampleNumber - 1).RawValues(DisplayChannels.Count - 1)).ToString(Globalization.CultureInfo.InvariantCulture)
                     fOutStream.WriteLine(fLine)
-                Next rName
+                Next sampleNumber
                 fOutStream.Close()
             End If
         End If

@@ -115,11 +115,11 @@ Public Class PanelTests
     <InlineData("S", 4, 2, 1, 0, 4294967295UI, -2.0)>
     <InlineData("S", 5, 1, 1, 0, 200UI, 200.0)>
     <InlineData("3", 1, 1, 1, 0, 8UI, 1.0)>
-    Public Sub RSingleAppliesBitSignScaleAndOffset(dataType As String, size As Integer, numerator As Integer, denominator As Integer, offset As Integer, raw As UInteger, expected As Double)
+    Public Sub ConvertReadingAppliesBitSignScaleAndOffset(dataType As String, size As Integer, numerator As Integer, denominator As Integer, offset As Integer, raw As UInteger, expected As Double)
         MainForm.DisplayChannels = {New MainForm.ChannelDefinition With {.DataType = dataType, .Size = size, .ScaleNumerator = numerator, .ScaleDenominator = denominator, .Offset = offset}}
         Using form As New MainForm
-            Dim rSingle = GetType(MainForm).GetMethod("rSingle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-            Assert.Equal(expected, CSng(rSingle.Invoke(form, {0, raw})), 4)
+            Dim convertReading = GetType(MainForm).GetMethod("convertReading", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Assert.Equal(expected, CSng(convertReading.Invoke(form, {0, raw})), 4)
         End Using
     End Sub
 End Class
