@@ -8,7 +8,7 @@ Module FileTransfer
     ''' <param name="progressBarCtl">The progress bar control to track the transfer progress.</param>
     ''' <returns> A value that identifies success (0), failure (non-zero)</returns>
     Public Function ProcessFile(ByRef compressedFile As String, ByRef progressBarCtl As ProgressBar) As Integer
-        Dim seek As String
+        Dim text As String
         Dim b As Byte
         Dim reply As Byte
         Dim i As Long
@@ -22,18 +22,18 @@ Module FileTransfer
         Const File_Decompressed As Integer = 0
 
         ProcessFile = Method_NotImplemented
-        seek = StringDecryptor.DecodeString(-338698374)
-        SerialPortController.TrySend(seek)
+        text = StringDecryptor.DecodeString(-338698374)
+        SerialPortController.TrySend(text)
         ' Preset to 255, which matches neither 39 nor 46, so a read that leaves it unchanged ends
         ' with -2.
         reply = 255
         SerialPortController.TryReadByte(reply)
         ' Reply 39 is the only path that returns a positive code (1).
-        If CInt(reply) = Method_CompressedDeflate Then
+        If reply = Method_CompressedDeflate Then
             ProcessFile = Method_NoCompressionMethod
             Exit Function
         End If
-        If CInt(reply) <> Method_Store Then
+        If reply <> Method_Store Then
             'Invalid file
             ProcessFile = Method_Unknown
             Exit Function
@@ -59,30 +59,30 @@ Module FileTransfer
         While (progressbyteCntLeft > 0)
             ' Read ID 1 & 2
             b = ByteFile(index)
-            seek = Chr(b)
-            SerialPortController.TrySend(seek)
+            text = Chr(b)
+            SerialPortController.TrySend(text)
             index = index + 1
-            seek = Chr(ByteFile(index))
-            SerialPortController.TrySend(seek)
+            text = Chr(ByteFile(index))
+            SerialPortController.TrySend(text)
             index = index + 1
 
             ' Read File Name
-            seek = String.Empty
+            text = String.Empty
             ' With b = 0 the loop runs no times and an empty string is sent.
             For i = 1 To b
-                seek = seek & Chr(ByteFile(index + i - 1))
+                text = text & Chr(ByteFile(index + i - 1))
             Next i
-            SerialPortController.TrySend(seek)
+            SerialPortController.TrySend(text)
 
             ' Read Method
             reply = 255
             SerialPortController.TryReadByte(reply)
             ' Every record must be answered with 46; otherwise the same closing string as a normal
             ' end is sent and -3 is returned.
-            If CInt(reply) <> Method_Store Then
+            If reply <> Method_Store Then
                 ProcessFile = File_Corrupted
-                seek = StringDecryptor.DecodeString(-338763794)
-                SerialPortController.TrySend(seek)
+                text = StringDecryptor.DecodeString(-338763794)
+                SerialPortController.TrySend(text)
                 Exit Function
             End If
             index = index + b
@@ -95,8 +95,8 @@ Module FileTransfer
                 progressByteCnt = 0
             End If
         End While
-        seek = StringDecryptor.DecodeString(-338763794)
-        SerialPortController.TrySend(seek)
+        text = StringDecryptor.DecodeString(-338763794)
+        SerialPortController.TrySend(text)
         ' Step counting may stop short of 1000, so the bar is filled on success.
         progressBarCtl.Value = progressBarCtl.Maximum
         ProcessFile = File_Decompressed
@@ -109,7 +109,7 @@ Module FileTransfer
     Public Function ProcessBytes(ByRef compressedFileArray() As Byte, ByRef progressBarCtl As ProgressBar) As Integer
         ' Same exchange and return codes as ProcessFile, with records read from the array instead
         ' of a file.
-        Dim seek As String
+        Dim text As String
         Dim b As Byte
         Dim reply As Byte
         Dim i As Long
@@ -123,15 +123,15 @@ Module FileTransfer
         Const File_Decompressed As Integer = 0
 
         ProcessBytes = Method_NotImplemented
-        seek = StringDecryptor.DecodeString(-338698374)
-        SerialPortController.TrySend(seek)
+        text = StringDecryptor.DecodeString(-338698374)
+        SerialPortController.TrySend(text)
         reply = 255
         SerialPortController.TryReadByte(reply)
-        If CInt(reply) = Method_CompressedDeflate Then
+        If reply = Method_CompressedDeflate Then
             ProcessBytes = Method_NoCompressionMethod
             Exit Function
         End If
-        If CInt(reply) <> Method_Store Then
+        If reply <> Method_Store Then
             'Invalid file
             ProcessBytes = Method_Unknown
             Exit Function
@@ -151,27 +151,27 @@ Module FileTransfer
         While (progressbyteCntLeft > 0)
             ' Read ID 1 & 2
             b = compressedFileArray(index)
-            seek = Chr(b)
-            SerialPortController.TrySend(seek)
+            text = Chr(b)
+            SerialPortController.TrySend(text)
             index = index + 1
-            seek = Chr(compressedFileArray(index))
-            SerialPortController.TrySend(seek)
+            text = Chr(compressedFileArray(index))
+            SerialPortController.TrySend(text)
             index = index + 1
 
             ' Read File Name
-            seek = String.Empty
+            text = String.Empty
             For i = 1 To b
-                seek = seek & Chr(compressedFileArray(index + i - 1))
+                text = text & Chr(compressedFileArray(index + i - 1))
             Next i
-            SerialPortController.TrySend(seek)
+            SerialPortController.TrySend(text)
 
             ' Read Method
             reply = 255
             SerialPortController.TryReadByte(reply)
-            If CInt(reply) <> Method_Store Then
+            If reply <> Method_Store Then
                 ProcessBytes = File_Corrupted
-                seek = StringDecryptor.DecodeString(-338763794)
-                SerialPortController.TrySend(seek)
+                text = StringDecryptor.DecodeString(-338763794)
+                SerialPortController.TrySend(text)
                 Exit Function
             End If
             index = index + b
@@ -182,8 +182,8 @@ Module FileTransfer
                 progressByteCnt = 0
             End If
         End While
-        seek = StringDecryptor.DecodeString(-338763794)
-        SerialPortController.TrySend(seek)
+        text = StringDecryptor.DecodeString(-338763794)
+        SerialPortController.TrySend(text)
         progressBarCtl.Value = progressBarCtl.Maximum
         ProcessBytes = File_Decompressed
     End Function

@@ -90,7 +90,6 @@ Module SerialPortController
     Sub OpenPort(name As String)
 
         ComPort.Encoding = System.Text.Encoding.GetEncoding(1251)
-        System.Text.Encoding.GetEncoding(1251)
         ComPort.Parity = System.IO.Ports.Parity.None
         ComPort.Handshake = System.IO.Ports.Handshake.None
         ComPort.PortName = name
@@ -173,15 +172,15 @@ Module SerialPortController
         End If
 
         ' The device map lists each port as a value, named after its device.
-        Dim subKeyNames() As String = key.GetValueNames
+        Dim deviceNames() As String = key.GetValueNames
 
-        ' The loop bound and subKeyNames are read before key is reassigned below. Reassigning key
+        ' The loop bound and deviceNames are read before key is reassigned below. Reassigning key
         ' therefore does not change the iteration.
         For keyIndex = 1 To key.ValueCount
             registryValue = String.Empty
 
             key?.Close()
-            key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & subKeyNames(keyIndex - 1))
+            key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Enum\" & deviceNames(keyIndex - 1))
 
             ' A device without an Enum key gives Nothing, and the loop goes on to the next port.
             registryValue = key?.GetValue("FriendlyName")
