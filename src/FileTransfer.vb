@@ -47,12 +47,11 @@ Module FileTransfer
         Dim currentFileInfo As IO.FileInfo = FileIO.FileSystem.GetFileInfo(compressedFile)
         Dim filelen As Integer = currentFileInfo.Length
         ' Convert file to byte array for fast reading
-        Dim ByteFile(filelen - 1) As Byte
-        ByteFile = FileIO.FileSystem.ReadAllBytes(compressedFile)
+        Dim ByteFile As Byte() = FileIO.FileSystem.ReadAllBytes(compressedFile)
         Dim progressbyteCntLeft As Long = filelen
         ' Bytes per bar step, rounded to Long with banker's rounding: a 50,000 byte file gives 50,
         ' and 2,500 bytes gives 2.
-        Dim Percent As Long = filelen / 1000
+        Dim BytesPerStep As Long = filelen / 1000
         SerialPortController.ReadIndex = SerialPortController.WriteIndex
         Dim index As Long = 0
         progressByteCnt = 0
@@ -88,9 +87,9 @@ Module FileTransfer
             index = index + b
             progressbyteCntLeft = progressbyteCntLeft - b - 2
             progressByteCnt = progressByteCnt + b + 2
-            ' The count restarts at zero after each step, so bytes past Percent are not carried
-            ' over.
-            If progressByteCnt > Percent Then
+            ' The count restarts at zero after each step, so bytes past BytesPerStep are not
+            ' carried over.
+            If progressByteCnt > BytesPerStep Then
                 progressBarCtl.Value = progressBarCtl.Value + 1
                 progressByteCnt = 0
             End If
@@ -144,7 +143,7 @@ Module FileTransfer
         ' Init
         Dim filelen As Integer = compressedFileArray.Count
         Dim progressbyteCntLeft As Long = filelen
-        Dim Percent As Long = filelen / 1000
+        Dim BytesPerStep As Long = filelen / 1000
         SerialPortController.ReadIndex = SerialPortController.WriteIndex
         Dim index As Long = 0
         progressByteCnt = 0
@@ -177,7 +176,7 @@ Module FileTransfer
             index = index + b
             progressbyteCntLeft = progressbyteCntLeft - b - 2
             progressByteCnt = progressByteCnt + b + 2
-            If progressByteCnt > Percent Then
+            If progressByteCnt > BytesPerStep Then
                 progressBarCtl.Value = progressBarCtl.Value + 1
                 progressByteCnt = 0
             End If
